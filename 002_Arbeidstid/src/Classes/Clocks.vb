@@ -1,0 +1,111 @@
+Imports System.Collections.ObjectModel
+Imports Extensions
+
+Namespace Classes
+''' <summary>
+''' The history list. StartClock stops any running period first, so at most one period is running
+''' through this API.
+''' </summary>
+Public Class Clocks
+    Inherits ObservableCollection(Of Clock)
+
+    Private Shared _HistoryIconUri As String
+    Private _currentClock As Clock
+
+    Public Shared Property HistoryIconUri() As String
+        Get
+            Return _HistoryIconUri
+        End Get
+        Set
+            _HistoryIconUri = Value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Stopping first means starting a new period closes the previous one at about the same moment.
+    ''' </summary>
+    Public Function StartClock() As Clock
+        StopClock()
+
+        Dim tmp As New Clock
+        tmp.StartClock()
+
+        _currentClock = tmp
+        Add(tmp)
+
+        ' The collection raises this itself, so views bound to CurrentStart refresh.
+        NotifyPropertyChanged("CurrentStart")
+        Return tmp
+    End Function
+
+    Public Sub StopClock()
+        If CurrentClockRunning = True Then
+            _currentClock.StopClock()
+            NotifyPropertyChanged("CurrentStart")
+        End If
+    End Sub
+
+    Public ReadOnly Property CurrentClockRunning() As Boolean
+        Get
+            If CurrentClock Is Nothing Then Return False
+            ' Running means a start is set and no stop is recorded yet.
+            If CurrentClock.Started > Date.MinValue AndAlso CurrentClock.Stopped = Date.MinValue Then
+                Return True
+            End If
+
+            Return False
+        End Get
+    End Property
+
+    Public ReadOnly Property CurrentStart() As String
+        Get
+            If CurrentClockRunning Then
+                Return _currentClock.Started.ToShortDateString & ", " & _currentClock.Started.ToShortTimeString
+            End If
+
+            Return String.Empty
+        End Get
+
+    End Property
+
+    Public Overrides Function ToString() As String
+
+        ' first sort the list, make sure it is more or less up to date
+        BubbleSort()
+
+        Dim returnstring As String = "Currently registered hours " & vbCrLf & vbCrLf
+
+        For Each tmp In Me
+            returnstring += tmp.Started.ToShortDateString & ", " & tmp.Started.ToShortTimeString & _
+                "   ->   " & tmp.Stopped.ToShortDateString & ", " & tmp.Stopped.ToShortTimeString & _
+                "   =   " & tmp.Stopped.Subtract(tmp.Started).ToString & vbCrLf
+        Next
+
+        Return returnstring
+    End Function
+
+
+    ''' <summary>
+    ''' _currentClock is not stored in the saved XML, so after loading it falls back to the last
+    ''' item in list order.
+    ''' </summary>
+    Public ReadOnly Property CurrentClock() As Clock
+        Get
+            If _currentClock Is Nothing AndAlso Count > 0 Then
+                _currentClock = Items(Count - 1)
+            End If
+
+            Return _currentClock
+        End Get
+    End Property
+
+#Region "Notify"
+    ' Events
+    Private Sub NotifyPropertyChanged(ByVal propertyName As String)
+        ' ObservableCollection already implements INotifyPropertyChanged, so its protected raiser
+        ' is reused here.
+        Me.OnPropertyChanged(New System.ComponentModel.PropertyChangedEventArgs(propertyName))
+    End Sub
+#End Region
+End Class
+End Namespace
