@@ -194,7 +194,7 @@ Partial Public Class App
         If localSettings.Contains("clocks") Then
             Dim fetchData As String = localSettings("clocks").ToString()
             ' Fetched old data, first we must convert string to list. Since we run through a page-transition, we must convert serialized string to actual list
-            Using lReader As New System.IO.MemoryStream(System.Text.Encoding.Unicode.GetBytes(fetchData))
+            Using lReader As New System.IO.MemoryStream(System.Text.Encoding.UTF8.GetBytes(fetchData))
                 Dim xml As New System.Xml.Serialization.XmlSerializer(oList.GetType)
                 ' If the stored XML is malformed this throws before the assignment, so
                 ' _timespanlist stays Nothing and the next access tries again.

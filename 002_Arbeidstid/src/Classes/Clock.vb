@@ -54,7 +54,7 @@ Public Class Clock
         ' Checks the stop field, not the dateStop parameter, so the result is empty while the
         ' period is still running.
         If _stopped = Date.MinValue Then Return ""
-        Return dateStop.Subtract(dateStart).TsToString
+        Return dateStop.Subtract(dateStart).TsToString(False)
     End Function
 
     ''' <summary>
