@@ -186,12 +186,10 @@ Namespace System.Windows.Controls
 
     Public Class SelectionChangedEventArgs
         Inherits RoutedEventArgs
-        Public Sub New(removedItems As IList, addedItems As IList)
-            Me.RemovedItems = removedItems
+        Public Sub New(addedItems As IList)
             Me.AddedItems = addedItems
         End Sub
         Public ReadOnly Property AddedItems As IList
-        Public ReadOnly Property RemovedItems As IList
     End Class
 End Namespace
 
@@ -207,6 +205,15 @@ Namespace System.Windows.Controls.Primitives
         Friend Sub Tap()
             If IsEnabled Then RaiseEvent Click(Me, New RoutedEventArgs)
         End Sub
+
+        ''' <summary>
+        ''' What the button's content reads, its images left out.
+        ''' </summary>
+        Friend Function Caption() As String
+            Dim content As New List(Of String)
+            MyBase.Show(content)
+            Return String.Join(" ", content.Where(Function(l) Not l.StartsWith("<")))
+        End Function
 
         Friend Overrides Sub Show(lines As List(Of String))
             Dim content As New List(Of String)

@@ -1,5 +1,4 @@
-' Stand-in for the phone platform: the phone itself, which launches the app, shows its screen as
-' text and passes on the user's touches, typed one a line.
+' Stand-in for the phone platform: the phone, which runs the app and shows its screen as text.
 Imports System.ComponentModel
 Imports System.IO
 Imports System.IO.IsolatedStorage
@@ -87,7 +86,7 @@ Namespace WindowsPhone
         Private Sub Close()
             _closed = True
             Try
-                Page?.NavigatedFrom(New NavigationEventArgs(Nothing, Nothing))
+                Page?.NavigatedFrom(New NavigationEventArgs)
                 Service?.RaiseClosing()
                 _app.RaiseExit()
             Finally
@@ -106,7 +105,7 @@ Namespace WindowsPhone
         Private Sub Deactivate()
             _task = _leaving
             _leaving = Nothing
-            Page?.NavigatedFrom(New NavigationEventArgs(Nothing, Nothing))
+            Page?.NavigatedFrom(New NavigationEventArgs)
             Service?.RaiseDeactivated()
             IsolatedStorageSettings.ApplicationSettings.Save()
         End Sub
@@ -114,7 +113,7 @@ Namespace WindowsPhone
         Private Sub Activate()
             _task = Nothing
             Service?.RaiseActivated()
-            Page?.NavigatedTo(New NavigationEventArgs(Page, Nothing))
+            Page?.NavigatedTo(New NavigationEventArgs)
         End Sub
 
         ''' <summary>
@@ -129,6 +128,7 @@ Namespace WindowsPhone
                 Try
                     handled = _app.Unhandled(ex)
                 Catch
+                    ' A handler that throws in turn leaves the exception unhandled.
                 End Try
                 If Not handled Then
                     Say("The app has ended: " & ex.Message)
@@ -220,7 +220,7 @@ Namespace WindowsPhone
                     Return
                 End If
                 Dim button = TryCast(element, ButtonBase)
-                If button IsNot Nothing AndAlso (Same(button.Name, what) OrElse button.Lines().Any(Function(l) l.Contains(what, StringComparison.OrdinalIgnoreCase))) Then
+                If button IsNot Nothing AndAlso (Same(button.Name, what) OrElse Same(button.Caption(), what)) Then
                     button.Tap()
                     Return
                 End If

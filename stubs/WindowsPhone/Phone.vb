@@ -1,5 +1,4 @@
-' Stand-in for the phone platform: the Microsoft.Phone libraries, the phone toolkit, Coding4Fun's
-' MessagePrompt and the isolated storage settings.
+' Stand-in for the phone platform: Microsoft.Phone, the toolkit, MessagePrompt and the settings.
 Imports System.ComponentModel
 Imports System.Globalization
 Imports System.IO
@@ -29,13 +28,13 @@ Namespace Microsoft.Phone.Controls
             Try
                 page = WindowsPhone.Xaml.CreatePage(uri.OriginalString.TrimStart("/"c))
             Catch ex As Exception
-                Dim failed As New NavigationFailedEventArgs(uri, If(TypeOf ex Is Reflection.TargetInvocationException, ex.InnerException, ex))
+                Dim failed As New NavigationFailedEventArgs(If(TypeOf ex Is Reflection.TargetInvocationException, ex.InnerException, ex))
                 RaiseEvent NavigationFailed(Me, failed)
                 If failed.Handled Then Return
                 Throw failed.Exception
             End Try
             Content = page
-            Dim e As New NavigationEventArgs(page, uri)
+            Dim e As New NavigationEventArgs
             RaiseEvent Navigated(Me, e)
             page.NavigatedTo(e)
             page.RaiseLoaded()
@@ -79,10 +78,9 @@ Namespace Microsoft.Phone.Controls
                 Return If(_selectedItem, Items.FirstOrDefault())
             End Get
             Set(value As Object)
-                Dim old = SelectedItem
-                If value Is old Then Return
+                If value Is SelectedItem Then Return
                 _selectedItem = value
-                RaiseEvent SelectionChanged(Me, New SelectionChangedEventArgs(New Object() {old}, New Object() {value}))
+                RaiseEvent SelectionChanged(Me, New SelectionChangedEventArgs(New Object() {value}))
             End Set
         End Property
 
@@ -104,11 +102,9 @@ Namespace Microsoft.Phone.Controls
 
     Public Class DateTimeValueChangedEventArgs
         Inherits EventArgs
-        Public Sub New(oldDateTime As Date?, newDateTime As Date?)
-            Me.OldDateTime = oldDateTime
+        Public Sub New(newDateTime As Date?)
             Me.NewDateTime = newDateTime
         End Sub
-        Public ReadOnly Property OldDateTime As Date?
         Public ReadOnly Property NewDateTime As Date?
     End Class
 
@@ -126,17 +122,24 @@ Namespace Microsoft.Phone.Controls
             End Get
             Set(value As Date?)
                 If Nullable.Equals(value, _value) Then Return
-                Dim old = _value
                 _value = value
-                RaiseEvent ValueChanged(Me, New DateTimeValueChangedEventArgs(old, value))
+                RaiseEvent ValueChanged(Me, New DateTimeValueChangedEventArgs(value))
             End Set
         End Property
 
-        Friend MustOverride Sub Pick(text As String)
-        Friend MustOverride Function ValueText() As String
+        Protected MustOverride ReadOnly Property Format As String
+
+        ''' <summary>
+        ''' The picked part joined with the part of the value that the picker keeps.
+        ''' </summary>
+        Protected MustOverride Function Join(picked As Date, kept As Date) As Date
+
+        Friend Sub Pick(text As String)
+            Value = Join(Date.ParseExact(text, Format, CultureInfo.InvariantCulture), If(_value, Date.Now))
+        End Sub
 
         Friend Overrides Sub Show(lines As List(Of String))
-            lines.Add(Name & ": " & If(_value.HasValue, ValueText(), ""))
+            lines.Add(Name & ": " & _value?.ToString(Format))
         End Sub
     End Class
 
@@ -146,13 +149,10 @@ Namespace Microsoft.Phone.Controls
     Public Class DatePicker
         Inherits DateTimePickerBase
 
-        Friend Overrides Sub Pick(text As String)
-            Dim day = Date.ParseExact(text, "yyyy-MM-dd", CultureInfo.InvariantCulture)
-            Value = day + If(Value, Date.Now).TimeOfDay
-        End Sub
+        Protected Overrides ReadOnly Property Format As String = "yyyy-MM-dd"
 
-        Friend Overrides Function ValueText() As String
-            Return Value.Value.ToString("yyyy-MM-dd")
+        Protected Overrides Function Join(picked As Date, kept As Date) As Date
+            Return picked.Date + kept.TimeOfDay
         End Function
     End Class
 
@@ -162,13 +162,10 @@ Namespace Microsoft.Phone.Controls
     Public Class TimePicker
         Inherits DateTimePickerBase
 
-        Friend Overrides Sub Pick(text As String)
-            Dim time = Date.ParseExact(text, "HH:mm", CultureInfo.InvariantCulture)
-            Value = If(Value, Date.Now).Date + time.TimeOfDay
-        End Sub
+        Protected Overrides ReadOnly Property Format As String = "HH:mm"
 
-        Friend Overrides Function ValueText() As String
-            Return Value.Value.ToString("HH:mm")
+        Protected Overrides Function Join(picked As Date, kept As Date) As Date
+            Return kept.Date + picked.TimeOfDay
         End Function
     End Class
 
@@ -370,7 +367,7 @@ Namespace System.IO.IsolatedStorage
             End Set
         End Property
 
-        Public Sub Save()
+        Friend Sub Save()
             Directory.CreateDirectory("IsolatedStore")
             Dim settings = <settings/>
             For Each pair In _values

@@ -40,7 +40,6 @@ Namespace System.Windows
     End Enum
 
     Public Enum MessageBoxResult
-        None
         OK
         Cancel
     End Enum
@@ -124,11 +123,11 @@ Namespace System.Windows
         Public Event DoubleTap As EventHandler(Of GestureEventArgs)
         Friend ContextMenu As ContextMenu
 
-        Public Property Parent As FrameworkElement
+        Friend Property Parent As FrameworkElement
             Get
                 Return _parent
             End Get
-            Friend Set(value As FrameworkElement)
+            Set(value As FrameworkElement)
                 _parent = value
                 Refresh()
             End Set
@@ -258,21 +257,13 @@ End Namespace
 Namespace System.Windows.Navigation
     Public Class NavigationEventArgs
         Inherits EventArgs
-        Public Sub New(content As Object, uri As Uri)
-            Me.Content = content
-            Me.Uri = uri
-        End Sub
-        Public ReadOnly Property Content As Object
-        Public ReadOnly Property Uri As Uri
     End Class
 
     Public Class NavigationFailedEventArgs
         Inherits EventArgs
-        Public Sub New(uri As Uri, ex As Exception)
-            Me.Uri = uri
+        Public Sub New(ex As Exception)
             Exception = ex
         End Sub
-        Public ReadOnly Property Uri As Uri
         Public ReadOnly Property Exception As Exception
         Public Property Handled As Boolean
     End Class
