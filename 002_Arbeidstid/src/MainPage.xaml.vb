@@ -287,7 +287,8 @@ Partial Public Class MainPage
         Try
             If (App.TimespanList.CurrentClockRunning) Then
                 If (MessageBox.Show("All timers must be stopped before backup can begin" + vbCrLf + vbCrLf + "Stop current timer and proceed?", "Timer running", MessageBoxButton.OKCancel) = Windows.MessageBoxResult.OK) Then
-                    App.TimespanList.StopClock()
+                    StopClock()
+                    EnableDisableButtons()
                 Else
                     Return
                 End If

@@ -197,6 +197,8 @@ Public Class PhoneTests
         Assert.Contains("No data to backup", screen)
         Assert.Equal(2, Count(screen, "All timers must be stopped before backup can begin"))
         Assert.NotEqual(Date.MinValue, App.TimespanList.Single().Stopped)
+        Assert.True(Page.StartButton.IsEnabled)
+        Assert.Contains("tile: Hours :o) | No timer running", LastScreen(screen))
         Assert.Contains("Backup not allowed in trial mode", screen)
         Assert.DoesNotContain("E-mail:", screen)
     End Sub
