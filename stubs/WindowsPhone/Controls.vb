@@ -210,15 +210,17 @@ Namespace System.Windows.Controls.Primitives
         ''' What the button's content reads, its images left out.
         ''' </summary>
         Friend Function Caption() As String
-            Dim content As New List(Of String)
-            MyBase.Show(content)
-            Return String.Join(" ", content.Where(Function(l) Not l.StartsWith("<")))
+            Return String.Join(" ", ContentLines().Where(Function(l) Not l.StartsWith("<")))
         End Function
 
         Friend Overrides Sub Show(lines As List(Of String))
-            Dim content As New List(Of String)
-            MyBase.Show(content)
-            lines.Add("[ " & String.Join(" ", content) & " ]" & If(IsEnabled, "", " disabled"))
+            lines.Add("[ " & String.Join(" ", ContentLines()) & " ]" & If(IsEnabled, "", " disabled"))
         End Sub
+
+        Private Function ContentLines() As List(Of String)
+            Dim lines As New List(Of String)
+            MyBase.Show(lines)
+            Return lines
+        End Function
     End Class
 End Namespace

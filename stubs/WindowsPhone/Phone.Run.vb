@@ -249,18 +249,14 @@ Namespace WindowsPhone
             Return list.Containers(n - 1)
         End Function
 
-        Private Shared Function Within(element As FrameworkElement) As IEnumerable(Of FrameworkElement)
-            Return {element}.Concat(element.Shown().SelectMany(AddressOf Within))
-        End Function
-
         Private Sub Hold(number As String)
             Dim item = ListItem(number)
-            If item IsNot Nothing Then _menu = Within(item).Select(Function(e) e.ContextMenu).FirstOrDefault(Function(m) m IsNot Nothing)
+            If item IsNot Nothing Then _menu = OnScreen(item).Select(Function(e) e.ContextMenu).FirstOrDefault(Function(m) m IsNot Nothing)
         End Sub
 
         Private Sub DoubleTap(number As String)
             Dim item = ListItem(number)
-            If item IsNot Nothing Then Within(item).FirstOrDefault(Function(e) e.TakesDoubleTap)?.RaiseDoubleTap()
+            If item IsNot Nothing Then OnScreen(item).FirstOrDefault(Function(e) e.TakesDoubleTap)?.RaiseDoubleTap()
         End Sub
 
         Private Sub Pick(what As String)
