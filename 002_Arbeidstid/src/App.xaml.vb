@@ -300,8 +300,8 @@ Partial Public Class App
 #End Region
 
     ''' <summary>
-    ''' This is the only place history is written; the Deactivated and Closing handlers are
-    ''' empty.
+    ''' The Deactivated and Closing handlers are empty: MainPage writes the history each time it is
+    ''' left, which covers the app going to the background, and this saves it once more.
     ''' </summary>
     Private Sub App_Exit(ByVal sender As Object, ByVal e As EventArgs) Handles Me.[Exit]
         SaveHistory()

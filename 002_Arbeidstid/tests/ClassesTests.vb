@@ -49,4 +49,10 @@ Public Class ClassesTests
         Assert.True(clocks.CurrentClockRunning)
         Assert.Equal(String.Empty, New Clocks().CurrentStart)
     End Sub
+
+    <Fact>
+    Public Sub TextLeavesTheStopOfARunningPeriodBlank()
+        Dim clocks As New Clocks From {New Clock With {.Started = #2026-12-14 09:00#}}
+        Assert.DoesNotContain("0001", clocks.ToString())
+    End Sub
 End Class

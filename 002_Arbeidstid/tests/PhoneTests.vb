@@ -221,6 +221,13 @@ Public Class PhoneTests
         start("tap StartButton" & vbLf & "tap StopButton" & vbLf & "back" & vbLf)
         Assert.Contains("1. <images/Hourglass.Dark.64.png>", start("tap history" & vbLf))
         Directory.Delete(folder, True)
+
+        ' A running timer stays the current one, even when a later period was added after it.
+        LicenseInformation.Paid = True
+        Run("tap StartButton", "tap history", "tap add", "back")
+        GetType(App).GetField("_timespanlist", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, Nothing)
+        Run()
+        Assert.True(Page.StopButton.IsEnabled)
     End Sub
 
     <Fact>

@@ -76,9 +76,11 @@ Public Class Clocks
         Dim returnstring As String = "Currently registered hours " & vbCrLf & vbCrLf
 
         For Each tmp In Me
-            returnstring += tmp.Started.ToShortDateString & ", " & tmp.Started.ToShortTimeString & _
-                "   ->   " & tmp.Stopped.ToShortDateString & ", " & tmp.Stopped.ToShortTimeString & _
-                "   =   " & tmp.Stopped.Subtract(tmp.Started).ToString & vbCrLf
+            returnstring += tmp.Started.ToShortDateString & ", " & tmp.Started.ToShortTimeString & "   ->   "
+            ' A running period has no stop yet, so its stop and duration stay blank.
+            If tmp.Stopped > Date.MinValue Then returnstring += tmp.Stopped.ToShortDateString & ", " & tmp.Stopped.ToShortTimeString & _
+                "   =   " & tmp.Stopped.Subtract(tmp.Started).ToString
+            returnstring += vbCrLf
         Next
 
         Return returnstring
@@ -87,12 +89,12 @@ Public Class Clocks
 
     ''' <summary>
     ''' _currentClock is not stored in the saved XML, so after loading it falls back to the last
-    ''' item in list order.
+    ''' running item, else the last item in list order.
     ''' </summary>
     Public ReadOnly Property CurrentClock() As Clock
         Get
             If _currentClock Is Nothing AndAlso Count > 0 Then
-                _currentClock = Items(Count - 1)
+                _currentClock = If(Items.LastOrDefault(Function(c) c.Stopped = Date.MinValue), Items(Count - 1))
             End If
 
             Return _currentClock
