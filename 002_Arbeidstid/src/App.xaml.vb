@@ -67,7 +67,7 @@ Partial Public Class App
             End If
 
             If Clock.HistoryIconUri Is Nothing Then
-                Clock.CloseButtinIconUri = CloseButtonImageURI
+                Clock.CloseButtonIconUri = CloseButtonImageURI
                 Clock.HistoryIconUri = HourglassImageUri
                 Clocks.HistoryIconUri = HourglassImageUri
             End If

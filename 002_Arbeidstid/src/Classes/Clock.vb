@@ -15,7 +15,7 @@ Public Class Clock
     ''' Shared paths, set once from App.TimespanList, so every instance shows the same icons.
     ''' </summary>
     Private Shared _HistoryIconUri As String
-    Private Shared _CloseButtinIconUri As String
+    Private Shared _CloseButtonIconUri As String
 
         Public Shared Property HistoryIconUri() As String
             Get
@@ -26,12 +26,12 @@ Public Class Clock
             End Set
         End Property
 
-        Public Shared Property CloseButtinIconUri() As String
+        Public Shared Property CloseButtonIconUri() As String
             Get
-                Return _CloseButtinIconUri
+                Return _CloseButtonIconUri
             End Get
             Set
-                _CloseButtinIconUri = Value
+                _CloseButtonIconUri = Value
             End Set
         End Property
 
