@@ -21,14 +21,14 @@ Public Class ButtonData
     End Property
 
     ''' <summary>
-    ''' isLight and isDark are image paths; RelativeOrAbsolute lets relative paths such as
-    ''' "images/play.light.48.png" be used as given.
+    ''' RelativeOrAbsolute lets relative image paths such as "images/play.light.48.png" be used as
+    ''' given.
     ''' </summary>
-    Public Sub New(ByVal light As Boolean, ByVal buttonCaption As String, ByVal isLight As String, ByVal isDark As String)
+    Public Sub New(ByVal light As Boolean, ByVal buttonCaption As String, ByVal lightImagePath As String, ByVal darkImagePath As String)
         _lightTheme = light
         _buttonCaption = buttonCaption
-        _ImageURI_Dark = New Uri(isDark, UriKind.RelativeOrAbsolute)
-        _ImageURI_Light = New Uri(isLight, UriKind.RelativeOrAbsolute)
+        _ImageURI_Dark = New Uri(darkImagePath, UriKind.RelativeOrAbsolute)
+        _ImageURI_Light = New Uri(lightImagePath, UriKind.RelativeOrAbsolute)
     End Sub
 End Class
 End Namespace
