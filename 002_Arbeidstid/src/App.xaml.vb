@@ -82,9 +82,8 @@ Partial Public Class App
     ' { Button skin
     Public Shared ReadOnly Property LightTheme() As Boolean
         Get
-            ' PhoneLightThemeVisibility holds a Visibility value, and Visible is 0, so 0 means
-            ' the light theme is active.
-            Return (CByte(Application.Current.Resources("PhoneLightThemeVisibility")) = 0)
+            ' PhoneLightThemeVisibility is Visible only while the light theme is active.
+            Return (CType(Application.Current.Resources("PhoneLightThemeVisibility"), Visibility) = Visibility.Visible)
         End Get
     End Property
 
