@@ -237,10 +237,6 @@ Partial Public Class App
         ' Phone-specific initialization
         InitializePhoneApplication()
 
-        If System.Diagnostics.Debugger.IsAttached Then
-
-        End If
-
     End Sub
 
     ' Code to execute when the application is launching (eg, from Start)
