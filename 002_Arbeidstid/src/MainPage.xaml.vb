@@ -192,7 +192,7 @@ Partial Public Class MainPage
             ' Only the history pivot shows the application bar. Events with no added item leave it
             ' unchanged.
             If (e.AddedItems.Count > 0) Then
-                If (CType(e.AddedItems(0), PivotItem) Is Me.pivHistory) Then
+                If (e.AddedItems(0) Is Me.pivHistory) Then
                     Me.ApplicationBar.IsVisible = True
                 Else
                     Me.ApplicationBar.IsVisible = False
