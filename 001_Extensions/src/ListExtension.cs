@@ -10,19 +10,19 @@ namespace Extensions
         /// Every element must implement IComparable, or the cast throws. Each pass bubbles the
         /// largest remaining item to index i.
         /// </summary>
-        public static void BubbleSort(this IList o)
+        public static void BubbleSort(this IList list)
         {
-            for (int i = o.Count - 1; i >= 0; i--)
+            for (int i = list.Count - 1; i >= 0; i--)
             {
                 for (int j = 1; j <= i; j++)
                 {
-                    object o2 = o[j - 1];
-                    object o3 = o[j];
-                    if (((IComparable)o2).CompareTo(o3) > 0)
+                    object left = list[j - 1];
+                    object right = list[j];
+                    if (((IComparable)left).CompareTo(right) > 0)
                     {
-                        // Removing o2 shifts o3 down to j-1, so inserting at j swaps them.
-                        o.Remove(o2);
-                        o.Insert(j, o2);
+                        // Removing left shifts right down to j-1, so inserting at j swaps them.
+                        list.Remove(left);
+                        list.Insert(j, left);
                     }
                 }
             }
