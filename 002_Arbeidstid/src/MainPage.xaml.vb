@@ -368,10 +368,10 @@ Partial Public Class MainPage
         Dim theClock As Classes.Clock = Nothing
 
         If (sender IsNot Nothing) Then
-            Dim obj = TryCast(sender, StackPanel)
+            Dim panel = TryCast(sender, StackPanel)
 
-            If obj IsNot Nothing Then
-                theClock = TryCast(obj.DataContext, Classes.Clock)
+            If panel IsNot Nothing Then
+                theClock = TryCast(panel.DataContext, Classes.Clock)
 
             End If
         End If
@@ -380,11 +380,11 @@ Partial Public Class MainPage
             Return
         End If
 
-        Dim p1 = New Coding4Fun.Phone.Controls.MessagePrompt
-        p1.Title = "Details"
-        p1.Body = New ucViewStartStop With {.DataContext = theClock}
+        Dim prompt = New Coding4Fun.Phone.Controls.MessagePrompt
+        prompt.Title = "Details"
+        prompt.Body = New ucViewStartStop With {.DataContext = theClock}
 
-        p1.Show()
+        prompt.Show()
     End Sub
 
 

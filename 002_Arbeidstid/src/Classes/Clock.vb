@@ -299,14 +299,14 @@ Public Class Clock
 
     ''' <summary>
     ''' Orders by start time, earliest first. For example, a period started at 09:00 compared with
-    ''' one started at 10:00 gives -1. A non-Clock or Nothing argument makes tmp Nothing, and
+    ''' one started at 10:00 gives -1. A non-Clock or Nothing argument makes other Nothing, and
     ''' reading its Started then throws.
     ''' </summary>
     Public Function CompareTo(ByVal obj As Object) As Integer Implements System.IComparable.CompareTo
-        Dim tmp = TryCast(obj, Clock)
-        If tmp.Started > Me.Started Then
+        Dim other = TryCast(obj, Clock)
+        If other.Started > Me.Started Then
             Return -1
-        ElseIf tmp.Started < Me.Started Then
+        ElseIf other.Started < Me.Started Then
             Return 1
         End If
 

@@ -27,15 +27,15 @@ Public Class Clocks
     Public Function StartClock() As Clock
         StopClock()
 
-        Dim tmp As New Clock
-        tmp.StartClock()
+        Dim newClock As New Clock
+        newClock.StartClock()
 
-        _currentClock = tmp
-        Add(tmp)
+        _currentClock = newClock
+        Add(newClock)
 
         ' The collection raises this itself, so views bound to CurrentStart refresh.
         NotifyPropertyChanged("CurrentStart")
-        Return tmp
+        Return newClock
     End Function
 
     Public Sub StopClock()
@@ -75,11 +75,11 @@ Public Class Clocks
 
         Dim returnstring As String = "Currently registered hours " & vbCrLf & vbCrLf
 
-        For Each tmp In Me
-            returnstring += tmp.Started.ToShortDateString & ", " & tmp.Started.ToShortTimeString & "   ->   "
+        For Each period In Me
+            returnstring += period.Started.ToShortDateString & ", " & period.Started.ToShortTimeString & "   ->   "
             ' A running period has no stop yet, so its stop and duration stay blank.
-            If tmp.Stopped > Date.MinValue Then returnstring += tmp.Stopped.ToShortDateString & ", " & tmp.Stopped.ToShortTimeString & _
-                "   =   " & tmp.Stopped.Subtract(tmp.Started).ToString
+            If period.Stopped > Date.MinValue Then returnstring += period.Stopped.ToShortDateString & ", " & period.Stopped.ToShortTimeString & _
+                "   =   " & period.Stopped.Subtract(period.Started).ToString
             returnstring += vbCrLf
         Next
 
