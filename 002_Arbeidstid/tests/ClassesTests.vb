@@ -2,7 +2,7 @@ Imports Arbeidstid.Classes
 Imports Xunit
 
 ''' <summary>
-''' The rules in Classes/ that the jobs rest on.
+''' The rules in Classes/ that the pages rest on.
 ''' </summary>
 Public Class ClassesTests
 

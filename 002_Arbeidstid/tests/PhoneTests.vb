@@ -6,7 +6,7 @@ Imports WindowsPhone
 Imports Xunit
 
 ''' <summary>
-''' Each job as a person runs it: touches on the stand-in phone, from an empty history, unpaid
+''' The app as a person uses it: touches on the stand-in phone, from an empty history, unpaid
 ''' unless the test buys the app itself.
 ''' </summary>
 Public Class PhoneTests
